@@ -292,7 +292,8 @@ class Sesion(TcpClient cliente, string cadena)
         w.Write((ushort)n);
         for (int i = 0; i < n; i++)
         {
-            var tipo = tipos[i] ??= TipoDe(Declarado(lector, i));
+            // A column with no value: its declared type, or BLOB (text here) for an expression.
+            var tipo = tipos[i] ??= TipoDe(lector.GetDataTypeName(i));
             w.Write(0u);
             w.Write((ushort)1);
             switch (tipo)
@@ -339,12 +340,6 @@ class Sesion(TcpClient cliente, string cadena)
             }
         }
         return filas.Count;
-    }
-
-    // The declared type of a column with no value to read it from, or "" for an expression.
-    static string Declarado(SqliteDataReader lector, int i)
-    {
-        try { return lector.GetDataTypeName(i); } catch (InvalidOperationException) { return ""; }
     }
 
     static byte Tamano(Tipo? tipo) => tipo switch { Tipo.Int1 => 1, Tipo.Int2 => 2, Tipo.Int8 => 8, _ => 4 };
