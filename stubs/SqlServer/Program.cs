@@ -187,10 +187,8 @@ class Sesion(TcpClient cliente, string cadena)
                 int largo = r.ReadByte();
                 if (largo == 0) return null;
                 var b = r.ReadBytes(largo);
-                if (tipo == 0x6D) return largo == 8 ? BitConverter.ToDouble(b) : BitConverter.ToSingle(b);
-                if (tipo == 0x6F) return largo == 8
-                    ? Base.AddDays(BitConverter.ToInt32(b)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) * 10 / 3.0))
-                    : Base.AddDays(BitConverter.ToUInt16(b)).AddMinutes(BitConverter.ToUInt16(b, 2));
+                if (tipo == 0x6D) return BitConverter.ToDouble(b);
+                if (tipo == 0x6F) return Base.AddDays(BitConverter.ToInt32(b)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) * 10 / 3.0));
                 return largo switch { 1 => b[0], 2 => BitConverter.ToInt16(b), 4 => BitConverter.ToInt32(b), _ => BitConverter.ToInt64(b) };
             case 0xE7: // NVARCHAR
             case 0xEF: // NCHAR
