@@ -23,7 +23,7 @@ static int es_clave(const char *linea, size_t largo, const char *clave)
     return (size_t)(igual - linea) == n && strncasecmp(linea, clave, n) == 0;
 }
 
-long WritePrivateProfileStringA(const char *seccion, const char *clave, const char *valor, const char *ruta)
+int WritePrivateProfileStringA(const char *seccion, const char *clave, const char *valor, const char *ruta)
 {
     char *camino, *texto = NULL, *p;
     long largo_texto = 0;
