@@ -187,13 +187,13 @@ Public Class oCOMPROBANTES
     ''' Runs on its own connection, not inside any caller's transaction. Because REGISTRO is the
     ''' primary key, the count is only ever 0 or 1.
     ''' </summary>
-    Public Shared Function SELECT_COUNT(numero_legajo As Integer) As Integer
+    Public Shared Function SELECT_COUNT(registro As Integer) As Integer
 
         Using cn As New SqlConnection(CADENA_CONEXION_SQLSERVER(Integer.MinValue))
 
             cn.Open()
 
-            Using cmd As New SqlCommand("SELECT COUNT(*) FROM COMPROBANTES WHERE REGISTRO = " & numero_legajo, cn)
+            Using cmd As New SqlCommand("SELECT COUNT(*) FROM COMPROBANTES WHERE REGISTRO = " & registro, cn)
 
                 Return cmd.ExecuteScalar
 
