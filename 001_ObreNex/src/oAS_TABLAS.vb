@@ -31,7 +31,7 @@ Public Class oAS_TABLAS
 #End Region
 
 
-#Region "CREATEDB"
+#Region "SELECT"
 
     ''' <summary>
     ''' Returns 0 when the table name has no row, because ExecuteScalar then gives Nothing and the

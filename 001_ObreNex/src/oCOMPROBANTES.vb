@@ -20,7 +20,7 @@ Public Class oCOMPROBANTES
                                   & "                                  LEFT JOIN TABLA_PERSONAS ON TABLA_PERSONAS.NUMERO = COMPROBANTES.NUMERO_PERSONA" & vbCrLf _
                                   & "                                  LEFT JOIN TABLA_RUBROS ON TABLA_RUBROS.CODIGO = COMPROBANTES.CODIGO_RUBRO"
 
-#Region "CREADB"
+#Region "CREATEDB"
     Public Shared Sub CREATE(trs As SqlTransaction)
 
         ' NUMERO_PERSONA is required but not tied to TABLA_PERSONAS by a foreign key.
