@@ -17,7 +17,7 @@ namespace LorroRio
 			int Ln = GetPrivateProfileString(ref applicationName, ref KeyName, ref Defecto, ref S, Strings.Len(S), ref PathIni);
 			// Ln is the number of characters copied, so only that prefix of the padded buffer is
 			// returned.
-			return Strings.Left(S, checked((int) Ln));
+			return Strings.Left(S, Ln);
 		}
 		public static long Grabar_Ini(string applicationName, string KeyName, string Valor, string PathIni)
 		{
